@@ -52,6 +52,7 @@ Public Module modMain
             If ObsiPatch.VerifyFileVersionSilent(f_ObsiFile) = False Then
                 f_DownloadFile = New ObsiPatch.DownloadFile(ObsiPatch.URLBase & "obsidianpatch.exe", ObsiPatch.DirectoryType.UO, "obsidianpatch.exe", "")
                 modMain.MainForm = New frmMain
+                ObsiPatch.StatusControl = modMain.MainForm.lblPatchMessage
                 modMain.MainForm.ShowDialog()
                 Exit Sub
             Else
