@@ -3,8 +3,8 @@
 # under Xvfb (with openbox, so that windows get activated) and ends with "N passed, N failed".
 set -e
 cd "$(dirname "$0")"
-projects="002_obsidian/src/obsidian.vbproj 002_obsidian/tests/obsidian.tests.vbproj"
-tests="002_obsidian/tests/bin/Debug/net48/obsidian.tests.exe"
+projects="002_obsidian/src/obsidian.vbproj 001_obsidianpatch/src/obsidianpatch.vbproj 002_obsidian/tests/obsidian.tests.vbproj 001_obsidianpatch/tests/obsidianpatch.tests.vbproj"
+tests="002_obsidian/tests/bin/Debug/net48/obsidian.tests.exe 001_obsidianpatch/tests/bin/Debug/net48/obsidianpatch.tests.exe"
 for p in $projects; do dotnet build -nologo -v q "$p"; done
 [ "$1" = test ] || exit 0
 runner="${NUGET_PACKAGES:-$HOME/.nuget/packages}/nunit.consolerunner/3.16.3/tools/nunit3-console.exe"

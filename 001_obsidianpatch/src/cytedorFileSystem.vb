@@ -12,6 +12,16 @@ Partial Public Class cytedorFileSystem
         ListAllFilesInAllSubDirs(StartingDir)
         Return m_FileSet
     End Function
+    ' Adds every file in Dir and all its sub-folders, joined with "\" so that File splits them
+    Private Sub ListAllFilesInAllSubDirs(ByVal Dir As String)
+        Dir = Dir.TrimEnd("\"c, "/"c)
+        For Each FileName As String In IO.Directory.GetFiles(Dir)
+            m_FileSet.Add(New File(Dir & "\" & IO.Path.GetFileName(FileName)))
+        Next
+        For Each SubDir As String In IO.Directory.GetDirectories(Dir)
+            ListAllFilesInAllSubDirs(Dir & "\" & IO.Path.GetFileName(SubDir))
+        Next
+    End Sub
 #End Region
 #Region "Structures"
     Public Structure File
@@ -93,7 +103,7 @@ Public Class cytedorFileSystemDrives
         CDROM = 5
         RAMDisk = 5
     End Enum
-    Private Declare Function mciSendString Lib "winmm.dll" Alias "mciSendStringA" (ByVal lpstrCommand As String, ByVal lpstrReturnString As String, ByVal uReturnLength As Integer, ByVal hwndCallback As Integer) As Integer
+    Private Declare Function mciSendString Lib "winmm.dll" Alias "mciSendStringA" (ByVal lpstrCommand As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpstrReturnString As String, ByVal uReturnLength As Integer, ByVal hwndCallback As Integer) As Integer
     Private Declare Function GetDriveType Lib "kernel32" Alias "GetDriveTypeA" (ByVal nDrive As String) As Integer
 #End Region
 #Region "Properties"
