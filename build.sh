@@ -3,7 +3,7 @@
 # under Xvfb (with openbox, so that windows get activated) and ends with "N passed, N failed".
 set -e
 cd "$(dirname "$0")"
-projects="002_obsidian/src/obsidian.vbproj 001_obsidianpatch/src/obsidianpatch.vbproj 002_obsidian/tests/obsidian.tests.vbproj 001_obsidianpatch/tests/obsidianpatch.tests.vbproj"
+projects="002_obsidian/src/obsidian.vbproj 001_obsidianpatch/src/obsidianpatch.vbproj 002_obsidian/tests/obsidian.tests.vbproj 001_obsidianpatch/tests/obsidianpatch.tests.vbproj stubs/uopatch/uopatch.vbproj stubs/uoclient/uoclient.vbproj"
 tests="002_obsidian/tests/bin/Debug/net48/obsidian.tests.exe 001_obsidianpatch/tests/bin/Debug/net48/obsidianpatch.tests.exe"
 for p in $projects; do dotnet build -nologo -v q "$p"; done
 [ "$1" = test ] || exit 0
