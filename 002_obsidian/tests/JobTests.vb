@@ -59,49 +59,23 @@ Public Class JobTests
         Assert.AreEqual("Error patching the Obsidian patcher, please try again", MainMessage())
     End Sub
 
-    ' Whether a process of this world (told by its WIN32_ROOT) runs Program
-    Private Shared Function Running(ByVal WorldRoot As String, ByVal Program As String) As Boolean
-        For Each Folder As String In IO.Directory.GetDirectories("/proc")
-            Try
-                If IO.File.ReadAllText(Folder & "/cmdline").Contains(Program & vbNullChar) AndAlso IO.File.ReadAllText(Folder & "/environ").Contains("WIN32_ROOT=" & WorldRoot & "/win32" & vbNullChar) Then Return True
-            Catch
-            End Try
-        Next
-        Return False
-    End Function
-
-    ' Runs "stubs/start.sh obsidian" in WorldRoot until obsidian.exe has handed over to obsidianpatch.exe, then ends it all
-    Public Shared Function HandsOver(ByVal WorldRoot As String) As Boolean
-        Dim Start As New ProcessStartInfo("bash", "../../../../../stubs/start.sh obsidian")
-        Start.WorkingDirectory = TestContext.CurrentContext.TestDirectory
-        Start.UseShellExecute = False
-        Start.RedirectStandardOutput = True
-        Start.EnvironmentVariables("WORLD") = WorldRoot
-        Using Script As Process = Process.Start(Start)
-            Script.BeginOutputReadLine()
-            Dim Deadline As Date = Now.AddSeconds(60)
-            Do
-                Threading.Thread.Sleep(250)
-                HandsOver = IO.File.Exists(WorldRoot & "/win32/Temp/hasprepatched.tmp") AndAlso Running(WorldRoot, "obsidianpatch.exe") AndAlso Not Running(WorldRoot, "obsidian.exe")
-            Loop Until HandsOver OrElse Now > Deadline
-            Process.Start("kill", CStr(Script.Id)).WaitForExit()
-            Script.WaitForExit()
-        End Using
-        Assert.IsFalse(Running(WorldRoot, "obsidianpatch.exe"))
+    ' obsidian.exe has written hasprepatched.tmp, started obsidianpatch.exe and ended
+    Private Function HandsOver() As Boolean
+        Return Win32World.RunWorld(World.Root, Function() IO.File.Exists(World.Root & "/win32/Temp/hasprepatched.tmp") AndAlso Win32World.Running(World.Root, "obsidianpatch.exe") AndAlso Not Win32World.Running(World.Root, "obsidian.exe"))
     End Function
 
     <Test>
     Public Sub ACurrentPatcherIsLaunched()
         Dim Patcher As String = World.UODir & "obsidianpatch.exe"
-        IO.File.Copy(TestContext.CurrentContext.TestDirectory & "/../../../../../001_obsidianpatch/src/bin/Debug/net48/obsidianpatch.exe", Patcher)
+        IO.File.Copy(Win32World.Built("001_obsidianpatch/src") & "obsidianpatch.exe", Patcher)
         IO.File.SetLastWriteTime(Patcher, #1/1/2020#)
-        Assert.IsTrue(HandsOver(World.Root))
+        Assert.IsTrue(HandsOver())
         Assert.AreEqual(#1/1/2020#, IO.File.GetLastWriteTime(Patcher))
     End Sub
 
     <Test>
     Public Sub AMissingPatcherIsDownloadedAndLaunched()
-        Assert.IsTrue(HandsOver(World.Root))
+        Assert.IsTrue(HandsOver())
         Assert.IsTrue(IO.File.Exists(World.UODir & "obsidianpatch.exe"))
     End Sub
 

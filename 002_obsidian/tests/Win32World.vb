@@ -14,6 +14,7 @@ Public Class Win32World
     Public Sub New()
         IO.Directory.CreateDirectory(WebRoot)
         IO.Directory.CreateDirectory(UODir)
+        IO.Directory.CreateDirectory(IO.Path.Combine(Root, "Temp"))
         Environment.SetEnvironmentVariable("WIN32_ROOT", Root)
         Port = FreePort()
     End Sub
@@ -66,6 +67,57 @@ Public Class Win32World
             End Try
         Next
     End Sub
+
+    ' Where a project of this repository puts what it builds
+    Public Shared Function Built(ByVal Project As String) As String
+        Return IO.Path.GetFullPath(TestContext.CurrentContext.TestDirectory & "/../../../../../" & Project & "/bin/Debug/net48") & "/"
+    End Function
+
+    ' A login server: a TCP listener on 127.0.0.1 at the four-digit port that connect.txt names
+    Public Function StartLogin() As Net.Sockets.TcpListener
+        Dim Random As New Random
+        Do
+            Dim Listener As New Net.Sockets.TcpListener(Net.IPAddress.Loopback, Random.Next(1024, 10000))
+            Try
+                Listener.Start()
+                Serve("connect.txt", "login.cfg" & vbLf & "LoginServer=127.0.0.1," & CType(Listener.LocalEndpoint, Net.IPEndPoint).Port & vbLf)
+                Return Listener
+            Catch
+            End Try
+        Loop
+    End Function
+
+    ' Whether a process of the world at WorldRoot (told by its WIN32_ROOT) runs Program
+    Public Shared Function Running(ByVal WorldRoot As String, ByVal Program As String) As Boolean
+        For Each Folder As String In IO.Directory.GetDirectories("/proc")
+            Try
+                If IO.File.ReadAllText(Folder & "/cmdline").Contains(Program & vbNullChar) AndAlso IO.File.ReadAllText(Folder & "/environ").Contains("WIN32_ROOT=" & WorldRoot & "/win32" & vbNullChar) Then Return True
+            Catch
+            End Try
+        Next
+        Return False
+    End Function
+
+    ' Runs "stubs/start.sh obsidian" in WorldRoot, as a user starts it, until Done holds (at most a
+    ' minute), then ends the script and with it every program of that world
+    Public Shared Function RunWorld(ByVal WorldRoot As String, ByVal Done As Func(Of Boolean)) As Boolean
+        Dim Start As New ProcessStartInfo("bash", "../../../../../stubs/start.sh obsidian")
+        Start.WorkingDirectory = TestContext.CurrentContext.TestDirectory
+        Start.UseShellExecute = False
+        Start.RedirectStandardOutput = True
+        Start.EnvironmentVariables("WORLD") = WorldRoot
+        Using Script As Process = Process.Start(Start)
+            Script.BeginOutputReadLine()
+            Dim Deadline As Date = Now.AddSeconds(60)
+            Do
+                Threading.Thread.Sleep(250)
+                RunWorld = Done()
+            Loop Until RunWorld OrElse Now > Deadline
+            Process.Start("kill", CStr(Script.Id)).WaitForExit()
+            Script.WaitForExit()
+        End Using
+        Assert.IsFalse(Running(WorldRoot, "obsidianpatch.exe"))
+    End Function
 
     Public Sub Dispose() Implements IDisposable.Dispose
         If Server IsNot Nothing AndAlso Not Server.HasExited Then Server.Kill()
