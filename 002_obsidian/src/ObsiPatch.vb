@@ -120,10 +120,11 @@ Public Module ObsiPatch
     End Function
 
     Private Function ReadLines(ByVal File As DownloadFile, ByVal DeleteAfter As Boolean) As String()
+        Dim Path As String = GetDirectory(File.Directory) & File.FileName
         If Not Download(File) Then Return Nothing
         Try
-            ReadLines = IO.File.ReadAllLines(GetDirectory(File.Directory) & File.FileName)
-            If DeleteAfter Then IO.File.Delete(GetDirectory(File.Directory) & File.FileName)
+            ReadLines = IO.File.ReadAllLines(Path)
+            If DeleteAfter Then IO.File.Delete(Path)
         Catch
             Return Nothing
         End Try

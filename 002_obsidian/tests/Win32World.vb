@@ -57,7 +57,7 @@ Public Class Win32World
         Server = Process.Start(Start)
         Server.BeginErrorReadLine()
         Server.BeginOutputReadLine()
-        For Try_ As Integer = 1 To 100
+        For Attempt As Integer = 1 To 100
             Try
                 Using Client As New Net.Sockets.TcpClient("127.0.0.1", Port)
                 End Using
