@@ -5,14 +5,13 @@
 ''' </summary>
 <TestFixture>
 Public Class JobTests
+    Inherits WorldFixture
 
-    Private World As Win32World
     Private Login As Net.Sockets.TcpListener
     Private Const Ready As String = frmMain.strCheckForPaches
 
     <SetUp>
     Public Sub SetUp()
-        World = New Win32World
         World.SeedObsidian()
         World.StartServer()
         Login = World.StartLogin()
@@ -25,7 +24,6 @@ Public Class JobTests
     Public Sub TearDown()
         Login.Stop()
         Environment.CurrentDirectory = TestContext.CurrentContext.TestDirectory
-        World.Dispose()
     End Sub
 
     ' Runs Main from the game folder. Script drives the window from inside its message loop; a

@@ -1,17 +1,10 @@
 <TestFixture>
 Public Class HelperClassTests
-
-    Private World As Win32World
-
-    <SetUp>
-    Public Sub SetUp()
-        World = New Win32World
-    End Sub
+    Inherits WorldFixture
 
     <TearDown>
     Public Sub TearDown()
         Environment.SetEnvironmentVariable("WIN32_VERSION", Nothing)
-        World.Dispose()
     End Sub
 
     <Test>

@@ -4,18 +4,7 @@
 ''' </summary>
 <TestFixture>
 Public Class JobTests
-
-    Private World As Win32World
-
-    <SetUp>
-    Public Sub SetUp()
-        World = New Win32World
-    End Sub
-
-    <TearDown>
-    Public Sub TearDown()
-        World.Dispose()
-    End Sub
+    Inherits WorldFixture
 
     ' Runs Main and answers the error its window shows, closing the window
     Private Shared Function MainMessage() As String

@@ -1,22 +1,15 @@
 <TestFixture>
 Public Class ObsiPatchTests
-
-    Private World As Win32World
+    Inherits WorldFixture
 
     <SetUp>
     Public Sub SetUp()
-        World = New Win32World
         World.SeedObsidian()
         World.StartServer()
         InitError = False
         ConnError = False
         HasPatched = False
         InitializeObsidian()
-    End Sub
-
-    <TearDown>
-    Public Sub TearDown()
-        World.Dispose()
     End Sub
 
     <Test>

@@ -126,3 +126,22 @@ Public Class Win32World
         IO.Directory.Delete(Root, True)
     End Sub
 End Class
+
+''' <summary>
+''' A fixture whose every test has a Win32World of its own.
+''' </summary>
+Public MustInherit Class WorldFixture
+
+    Protected World As Win32World
+
+    <SetUp>
+    Public Sub NewWorld()
+        World = New Win32World
+    End Sub
+
+    <TearDown>
+    Public Sub EndWorld()
+        World.Dispose()
+    End Sub
+
+End Class
