@@ -23,6 +23,7 @@ while True:
     except OSError: s.close()'
 }
 http_port=$(free_port); login_port=$(free_port)
+while [ "$login_port" = "$http_port" ]; do login_port=$(free_port); done
 url=http://127.0.0.1:$http_port/
 mkdir -p "${WORLD:=/tmp/obsidian-world}"
 world=$(cd "$WORLD" && pwd)
