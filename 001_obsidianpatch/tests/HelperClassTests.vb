@@ -5,6 +5,7 @@ Public Class HelperClassTests
     <TearDown>
     Public Sub TearDown()
         Environment.SetEnvironmentVariable("WIN32_DRIVES", Nothing)
+        Environment.SetEnvironmentVariable("WIN32_VERSION", Nothing)
     End Sub
 
     <Test>
@@ -69,7 +70,6 @@ Public Class HelperClassTests
         Dim W2k As New cytedorWindows
         Assert.AreEqual("Windows 2000 Professional v5.0 Build 2195 Service Pack 4", W2k.LongName)
         Assert.AreEqual(World.Root & "/Windows", W2k.Directories.WindowsDir)
-        Environment.SetEnvironmentVariable("WIN32_VERSION", Nothing)
     End Sub
 
 End Class
