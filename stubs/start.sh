@@ -1,5 +1,5 @@
 #!/usr/bin/env bash
-# Lays out the stand-in world of DESIGN.md and runs one program in it, as a user starts it:
+# Lays out the stand-in world and runs one program in it, as a user starts it:
 #   stubs/start.sh [obsidian|obsidianpatch]        (default obsidian; the world is $WORLD, default /tmp/obsidian-world)
 # win32/ is its WIN32_ROOT (registry entries UODir and PatchURL, the loader stand-in in Windows/), UO/ the game folder,
 # web/ the patch server's root. The patch server (python3 -m http.server) and the login server (a TCP listener) run on

@@ -57,7 +57,7 @@ Partial Public Class frmMain
         btnLaunch.Visible = True
 
         'Get login
-        GetLogin()
+        If GetLogin() = False Then Exit Sub
 
         'Delete obsiconn if exists
         Dim FileToDel As New System.IO.FileInfo(strLoginFileName)
@@ -158,6 +158,7 @@ Partial Public Class frmMain
         'Separate out data
         strIPAddress = Mid(strLoginFileData, InStr(strLoginFileData, "=") + 1, Len(strLoginFileData) - InStr(strLoginFileData, "=") - 5)
         strPort = Microsoft.VisualBasic.Right(strLoginFileData, 4)
+        Return True
     End Function
 
     Private Function PingTest(ByVal IPAddress As String, ByVal Port As String) As Boolean
@@ -415,7 +416,7 @@ Partial Public Class frmMain
         Application.DoEvents()
 
         'Get web login
-        GetLogin()
+        If GetLogin() = False Then Exit Sub
 
         Dim cytedor As New cytedorWindowsDirectories
 

@@ -116,6 +116,20 @@ Public Class JobTests
                    End Sub)
     End Sub
 
+    <Test>
+    Public Sub AFailedLoginDownloadStaysOnTheButtonUntilAClickLoads()
+        Dim Connect As String = World.WebRoot & "/connect.txt"
+        IO.File.Move(Connect, Connect & ".off")
+        Assert.IsTrue(RunPatcher(Sub(Form)
+                                     WaitFor(Function() Form.btnLaunch.Text Like "Error*")
+                                     Assert.AreEqual("Error downloading login information from patch server, please try again", Form.btnLaunch.Text)
+
+                                     IO.File.Move(Connect & ".off", Connect)
+                                     Form.btnLaunch.PerformClick()
+                                     Assert.AreEqual(Ready, Form.btnLaunch.Text)
+                                 End Sub))
+    End Sub
+
     ' A game folder with a current pre-patcher, a verdata.mul of 4 bytes and hasprepatched.tmp,
     ' patched by a click with this versions.txt; the click's answer
     Private Function Patch(ByVal Versions As String) As String
