@@ -1,5 +1,5 @@
 /* Stand-in for kernel32.dll: folders, Windows version and drive types, read from
- * $WIN32_ROOT, WIN32_VERSION and WIN32_DRIVES (see DESIGN.md). */
+ * $WIN32_ROOT, WIN32_VERSION and WIN32_DRIVES (see README.md). */
 #include "win32.h"
 
 /* Copies text into an API buffer of size bytes; the length copied, or the size needed */
