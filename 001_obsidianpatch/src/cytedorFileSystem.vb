@@ -35,7 +35,7 @@ Partial Public Class cytedorFileSystem
         ''' gives Path "C:\Dir\" and Name "a.txt". With no backslash, both fields stay Nothing.
         ''' </summary>
         Sub New(ByVal FullPath As String)
-            For I As Byte = 0 To FullPath.Length - 1
+            For I As Integer = 0 To FullPath.Length - 1
                 If FullPath.Chars(FullPath.Length - 1 - I) = "\" Then
                     Me.m_Path = FullPath.Substring(0, FullPath.Length - I)
                     Me.m_Name = FullPath.Substring(FullPath.Length - I, I)
@@ -101,7 +101,7 @@ Public Class cytedorFileSystemDrives
         FixedDisk = 3
         Network = 4
         CDROM = 5
-        RAMDisk = 5
+        RAMDisk = 6
     End Enum
     Private Declare Function mciSendString Lib "winmm.dll" Alias "mciSendStringA" (ByVal lpstrCommand As String, <System.Runtime.InteropServices.MarshalAs(System.Runtime.InteropServices.UnmanagedType.LPStr)> ByVal lpstrReturnString As String, ByVal uReturnLength As Integer, ByVal hwndCallback As Integer) As Integer
     Private Declare Function GetDriveType Lib "kernel32" Alias "GetDriveTypeA" (ByVal nDrive As String) As Integer
@@ -161,7 +161,7 @@ Public Class cytedorFileSystemDrives
                 Case DriveType.FixedDisk : Me.m_FixedDisks.Add(Path)
                 Case DriveType.Network : Me.m_NetworkShares.Add(Path)
                 Case DriveType.CDROM : Me.m_CDROMs.Add(Path)
-                Case DriveType.RAMDisk : GoTo Finish
+                Case DriveType.RAMDisk : Me.m_RAMDisks.Add(Path)
             End Select
 Finish:
         Next
@@ -172,10 +172,10 @@ Finish:
         If Me.m_CDROMs.Count = 0 Then Return False
         ' Index is zero-based, but Collection is one-based. An Index past the last drive throws
         ' from Item.
-        Dim Alias_ As String = "Drive" & Me.m_CDROMs.Item(Index + 1)
+        Dim Alias_ As String = "Drive" & Left(Me.m_CDROMs.Item(Index + 1), 1)
         Dim Result As String = Nothing
         ' The alias has to be opened before the door command can refer to it.
-        Call mciSendString("open " & Me.m_CDROMs.Item(Index + 1) & ": type cdaudio alias " & Alias_ & " wait", Result, 0, 0)
+        Call mciSendString("open " & Left(Me.m_CDROMs.Item(Index + 1), 2) & " type cdaudio alias " & Alias_ & " wait", Result, 0, 0)
         Call mciSendString("set " & Alias_ & " door open", Nothing, 0, 0)
         ' The MCI return codes are not checked, so True only means at least one CD drive was
         ' listed.
@@ -183,7 +183,7 @@ Finish:
     End Function
     Public Function CDROM_Close(Optional ByVal Index As Byte = 0) As Boolean
         If Me.m_CDROMs.Count = 0 Then Return False
-        Dim Alias_ As String = "Drive" & Me.m_CDROMs.Item(Index + 1)
+        Dim Alias_ As String = "Drive" & Left(Me.m_CDROMs.Item(Index + 1), 1)
         ' The door is shut first, while the alias is still open; the alias is closed afterwards.
         Call mciSendString("set " & Alias_ & " door closed", Nothing, 0, 0)
         Call mciSendString("close " & Alias_, Nothing, 0, 0)

@@ -90,9 +90,9 @@ Public Class cytedorWindows
                                 Case Else : Return ""
                             End Select
                         Case 10
-                            ' On 4.10, an "A" at the start of the Info text returns "SE"; any
-                            ' other text falls through to "".
-                            If Mid$(Me.m_VersionInfo.Info, 1, 1) = "A" Then Return "SE"
+                            ' On 4.10, an "A" at the start of the trimmed Info text (" A ") returns
+                            ' "SE"; any other text falls through to "".
+                            If Mid$(Trim(Me.m_VersionInfo.Info), 1, 1) = "A" Then Return "SE"
                     End Select
                 Case 5
                     Select Case Me.m_VersionInfoEX.ProductType
@@ -100,7 +100,7 @@ Public Class cytedorWindows
                             ' This is the suite bit test; a set SUITE_PERSONAL bit means Personal,
                             ' otherwise Professional.
                             If (Me.m_VersionInfoEX.SuiteMask And ProductTypes.SUITE_PERSONAL) = ProductTypes.SUITE_PERSONAL Then Return "Personal" Else Return "Professional"
-                        Case 3
+                        Case 2, 3
                             If Me.m_VersionInfo.Minor = 0 Then
                                 ' Datacenter is tested before Enterprise, so it wins when both
                                 ' bits are set.
@@ -120,8 +120,7 @@ Public Class cytedorWindows
 
     Private ReadOnly Property HasServicePack() As Boolean
         Get
-            ' Service pack data is read only for major version 5, because the extended structure
-            ' is filled only in that branch.
+            ' Service pack data is read only for major version 5.
             Return Me.m_VersionInfo.Major = 5 AndAlso Me.m_VersionInfoEX.ServicePackMajor <> 0
         End Get
     End Property
@@ -187,14 +186,18 @@ Public Class cytedorWindows
             Select Case Me.m_VersionInfo.Major
                 Case 4
                     Select Case Me.m_VersionInfo.Minor
-                        Case 0 : Me.m_ID = Versions.WNT
+                        Case 0
+                            ' Windows 95 is 4.0 too, on the Windows platform (1), not NT (2)
+                            If Me.m_VersionInfo.Platform = 2 Then Me.m_ID = Versions.WNT
+                            Me.m_VersionInfoEX.Size = Len(Me.m_VersionInfoEX)
+                            GetVersionEx(Me.m_VersionInfoEX)
                         Case 10 : Me.m_ID = Versions.W98
                         Case 90 : Me.m_ID = Versions.WME
                     End Select
 
                 Case 5
                     ' The extended structure has its own size and is filled only for major version
-                    ' 5, so on version 4 its fields stay zero.
+                    ' 5 and for 4.0, so on other versions its fields stay zero.
                     Me.m_VersionInfoEX.Size = Len(Me.m_VersionInfoEX)
                     If GetVersionEx(Me.m_VersionInfoEX) = 1 Then
 

@@ -67,7 +67,9 @@ Partial Public Class frmMain
                 If FileToDel.Exists = BooleanTrue Then System.IO.File.Delete(strLoginFileName)
                 Exit Do
             Catch
-                'Nothing
+                strErrorMessage = "Error deleting old login information, please try again"
+                btnLaunch.Text = strErrorMessage
+                Exit Sub
             End Try
         Loop
 
@@ -423,13 +425,13 @@ Partial Public Class frmMain
         'using namespace to open obsidian loader
         Me.Visible = False
 
-        Dim openextractor As System.Diagnostics.Process = Start(cytedor.WindowsDir & "\obsidian.exe", AppWinStyle.NormalFocus.ToString)
+        Dim openextractor As System.Diagnostics.Process = Start(cytedor.WindowsDir & "\obsidian.exe")
 
         tmrProcessCheck.Enabled = True
 
         Do
             Application.DoEvents()
-        Loop While ActualUOClient Is Nothing
+        Loop While ActualUOClient Is Nothing AndAlso Not openextractor.HasExited
 
         'Delete obsiconn.txt
         System.IO.File.Delete(strLoginFileName)
@@ -527,8 +529,13 @@ Partial Public Class frmMain
             If Process.MainWindowTitle = "" Then Continue For
             Dim SN As String
             For Each SN In UnapprovedCollection
+                If Trim(SN) = "" Then Continue For
                 If Process.MainWindowTitle Like "*" & SN & "*" Then
-                    Process.Kill()
+                    Try
+                        Process.Kill()
+                    Catch
+                        'Nothing
+                    End Try
                 End If
             Next
 

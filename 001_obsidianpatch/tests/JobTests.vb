@@ -1,7 +1,7 @@
 ''' <summary>
 ''' obsidianpatch.exe's jobs: its Main run in this process, in the game folder of a world of the
-''' test's own, the window driven from inside its message loop; the launch, which never returns
-''' under Mono, and the ending click run in a world of stubs/start.sh, clicked with xdotool.
+''' test's own, the window driven from inside its message loop; the launch, which waits for the
+''' game to end, and the ending click run in a world of stubs/start.sh, clicked with xdotool.
 ''' </summary>
 <TestFixture>
 Public Class JobTests
@@ -128,6 +128,23 @@ Public Class JobTests
                                      Form.btnLaunch.PerformClick()
                                      Assert.AreEqual(Ready, Form.btnLaunch.Text)
                                  End Sub))
+
+        ' A login file left from an earlier launch stays when the game folder lets nothing be deleted
+        IO.File.WriteAllText(World.UODir & "login.cfg", "")
+        Dim Chattr = Sub(Flag As String) Process.Start("chattr", Flag & " " & World.UODir).WaitForExit()
+        Chattr("+i")
+        Try
+            Assert.IsTrue(RunPatcher(Sub(Form)
+                                         WaitFor(Function() Form.btnLaunch.Text Like "Error*")
+                                         Assert.AreEqual("Error deleting old login information, please try again", Form.btnLaunch.Text)
+
+                                         Chattr("-i")
+                                         Form.btnLaunch.PerformClick()
+                                         Assert.AreEqual(Ready, Form.btnLaunch.Text)
+                                     End Sub))
+        Finally
+            Chattr("-i")
+        End Try
     End Sub
 
     ' A game folder with a current pre-patcher, a verdata.mul of 4 bytes and hasprepatched.tmp,
@@ -207,12 +224,16 @@ Public Class JobTests
     End Sub
 
     <Test>
-    Public Sub LaunchStartsTheLoader()
+    Public Sub LaunchStartsTheLoaderAndEndsWithIt()
+        Dim Launched As Boolean
         Assert.IsTrue(Win32World.RunWorld(World.Root, Function()
+                                                          If Launched Then Return Not Win32World.Running(World.Root, "obsidianpatch.exe") AndAlso Not IO.File.Exists(World.UODir & "login.cfg")
                                                           ClickAt(300, 445)
-                                                          Return Win32World.Running(World.Root, "Windows\obsidian.exe")
+                                                          Launched = Win32World.Running(World.Root, "Windows\obsidian.exe") AndAlso IO.File.Exists(World.UODir & "login.cfg")
+                                                          ' the game ends
+                                                          If Launched Then Process.Start("pkill", "-f " & World.Root & "/win32/Windows.obsidian.exe").WaitForExit()
+                                                          Return False
                                                       End Function))
-        Assert.IsTrue(IO.File.Exists(World.UODir & "login.cfg"))
     End Sub
 
     <Test>

@@ -1,5 +1,5 @@
-/* Stand-in for winmm.dll's mciSendStringA: open, set door open|closed, close of a CD drive
- * alias; the door state of each drive is written to $WIN32_ROOT/cdrom/<letter>. */
+/* Stand-in for winmm.dll's mciSendStringA: open (of a device named as "D:"), set door open|closed,
+ * close of a CD drive alias; the door state of each drive is written to $WIN32_ROOT/cdrom/<letter>. */
 #include "win32.h"
 
 #define MCIERR_INVALID_DEVICE_NAME 263
@@ -20,6 +20,7 @@ int mciSendStringA(const char *lpstrCommand, char *lpstrReturnString, int uRetur
     snprintf(command, sizeof command, "%s", lpstrCommand ? lpstrCommand : "");
     for (char *w = strtok(command, " "); w && words < 16; w = strtok(NULL, " ")) word[words++] = w;
     if (words >= 2 && !strcmp(word[0], "open")) {
+        if (strlen(word[1]) != 2 || word[1][1] != ':') return MCIERR_INVALID_DEVICE_NAME;
         for (i = 2; i + 1 < words && strcmp(word[i], "alias"); i++) ;
         const char *name = i + 1 < words ? word[i + 1] : word[1];
         int slot = find_alias(name);
