@@ -106,16 +106,19 @@ Public Class cytedorWindows
                 Case 4 ' 95, 98, ME, NT 4.0 (ME is 4.90)
                     Select Case m_VersionInfo.Minor
                         Case 0
-                            m_ID = Versions.WNT
+                            ' Windows 95 is 4.0 too, on the Windows platform (1), not NT (2)
+                            If m_VersionInfo.Platform = 2 Then m_ID = Versions.WNT
+                            m_VersionInfoEX.Size = Len(m_VersionInfoEX)
+                            GetVersionEx(m_VersionInfoEX)
                         Case 10
                             m_ID = Versions.W98
                         Case 90
                             m_ID = Versions.WME
                     End Select
                 Case 5
-                    ' The extended call runs only for major version 5. On other versions
-                    ' m_VersionInfoEX stays all zero, so ServicePack returns "" and the suite
-                    ' tests find no bits set. Size is 148 + 3 Shorts + 2 Bytes = 156.
+                    ' The extended call runs only for major version 5 and for 4.0. On other
+                    ' versions m_VersionInfoEX stays all zero, so ServicePack returns "" and the
+                    ' suite tests find no bits set. Size is 148 + 3 Shorts + 2 Bytes = 156.
                     m_VersionInfoEX.Size = Len(m_VersionInfoEX)
                     If GetVersionEx(m_VersionInfoEX) = 1 Then
                         ' Dir returns an empty string when the file is missing. An
@@ -178,7 +181,7 @@ Public Class cytedorWindows
                             If m_VersionInfoEX.ProductType = ProductTypes.NT_SERVER Then Return "Server"
                             Return ""
                         Case 10
-                            If Mid(m_VersionInfo.Info, 1, 1) = "A" Then Return "SE"
+                            If Mid(Trim(m_VersionInfo.Info), 1, 1) = "A" Then Return "SE"
                     End Select
                 Case 5
                     If m_VersionInfoEX.ProductType = ProductTypes.NT_WORKSTATION Then
@@ -187,7 +190,7 @@ Public Class cytedorWindows
                         If (m_VersionInfoEX.SuiteMask And ProductTypes.SUITE_PERSONAL) = ProductTypes.SUITE_PERSONAL Then Return "Personal"
                         Return "Professional"
                     End If
-                    If m_VersionInfoEX.ProductType = ProductTypes.NT_SERVER Then
+                    If m_VersionInfoEX.ProductType = ProductTypes.NT_SERVER Or m_VersionInfoEX.ProductType = ProductTypes.NT_DOMAIN_CONTROLLER Then
                         If m_VersionInfo.Minor = 0 Then
                             If (m_VersionInfoEX.SuiteMask And ProductTypes.SUITE_DATACENTER) = ProductTypes.SUITE_DATACENTER Then Return "Datacenter Server"
                             If (m_VersionInfoEX.SuiteMask And ProductTypes.SUITE_ENTERPRISE) = ProductTypes.SUITE_ENTERPRISE Then Return "Advanced Server"
@@ -204,8 +207,7 @@ Public Class cytedorWindows
     End Property
     Private ReadOnly Property HasServicePack() As Boolean
         Get
-            ' Only major 5 fills ServicePackMajor, so other versions never report a service
-            ' pack.
+            ' Only major 5 reports a service pack.
             If m_VersionInfo.Major = 5 AndAlso m_VersionInfoEX.ServicePackMajor <> 0 Then Return True
             Return False
         End Get

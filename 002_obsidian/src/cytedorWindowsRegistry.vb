@@ -151,6 +151,8 @@ Public Class cytedorWindowsRegistry
             Keyhandle = GetMainKeyHandle(Left(Keyname, rtn - 1))
             Keyname = Right(Keyname, Keyname.Length - rtn)
         End If
+        ' A root that is no known HKEY_ name has no handle
+        If ParseKey = vbNullString And Keyhandle = 0 Then ParseKey = "Error: " & ErrorMsg(RegErrors.ERROR_BADKEY)
     End Function
     ' ***************************************************************
     '  GetMainKeyHandle    Returns the numeric Key Handle for the
@@ -259,7 +261,8 @@ Public Class cytedorWindowsRegistry
             If rtn = RegErrors.ERROR_SUCCESS Then
                 ' Deletion uses the root handle and the relative path, not the handle just opened.
                 rtn = RegDeleteKey(MainKeyHandle, Keyname)
-                rtn = RegCloseKey(hKey)
+                Call RegCloseKey(hKey)
+                If rtn Then DeleteKey = "Error: " & ErrorMsg(rtn)
             Else
                 DeleteKey = "Error: " & ErrorMsg(rtn)
                 Exit Function
@@ -305,6 +308,7 @@ Public Class cytedorWindowsRegistry
                     End If
                 Else
                     GetStringValue = "Error: " & ErrorMsg(rtn)
+                    rtn = RegCloseKey(hKey)
                     Exit Function
                 End If
             Else
@@ -333,10 +337,11 @@ Public Class cytedorWindowsRegistry
         If MainKeyHandle Then
             rtn = RegOpenKeyEx(MainKeyHandle, SubKey, 0, KEY_WRITE, hKey)
             If rtn = RegErrors.ERROR_SUCCESS Then
-                rtn = RegSetValueEx(hKey, Entry, 0, REG_SZ, value, value.Length)
+                rtn = RegSetValueEx(hKey, Entry, 0, REG_SZ, value, value.Length + 1)
                 ' Any nonzero return from the API means failure.
                 If rtn Then
                     SetStringValue = "Error: " & ErrorMsg(rtn)
+                    rtn = RegCloseKey(hKey)
                     Exit Function
                 End If
                 rtn = RegCloseKey(hKey)
@@ -380,6 +385,7 @@ Public Class cytedorWindowsRegistry
                     GetBinaryValue = sBuffer
                 Else
                     GetBinaryValue = "Error: " & ErrorMsg(rtn)
+                    rtn = RegCloseKey(hKey)
                     Exit Function
                 End If
             Else
@@ -412,9 +418,8 @@ Public Class cytedorWindowsRegistry
                 lDataSize = Value.Length
                 If lDataSize = 0 Then
                     lDataSize = 1
-                    ' An empty value is stored as one byte. Assigning the Integer 0 to the String
-                    ' gives "0", so the byte written is Asc("0") = 48.
-                    Value = 0
+                    ' An empty value is stored as one zero byte.
+                    Value = vbNullChar
                 End If
                 ' ReDim gives indices 0 to lDataSize and the loop fills from 1 to match Mid's
                 ' 1-based positions, so index 0 is not written.
@@ -427,6 +432,7 @@ Public Class cytedorWindowsRegistry
                 rtn = RegSetValueExB(hKey, Entry, 0, REG_BINARY, ByteArray(1), lDataSize)
                 If rtn Then
                     SetBinaryValue = "Error: " & ErrorMsg(rtn)
+                    rtn = RegCloseKey(hKey)
                     Exit Function
                 End If
                 rtn = RegCloseKey(hKey)
@@ -465,6 +471,7 @@ Public Class cytedorWindowsRegistry
                     GetDWORDValue = lBuffer.ToString
                 Else
                     GetDWORDValue = "Error: " & ErrorMsg(rtn)
+                    rtn = RegCloseKey(hKey)
                     Exit Function
                 End If
             Else
@@ -498,6 +505,7 @@ Public Class cytedorWindowsRegistry
                 rtn = RegSetValueExA(hKey, Entry, 0, REG_DWORD, value, 4)
                 If rtn Then
                     SetDWORDValue = "Error: " & ErrorMsg(rtn)
+                    rtn = RegCloseKey(hKey)
                     Exit Function
                 End If
                 rtn = RegCloseKey(hKey)

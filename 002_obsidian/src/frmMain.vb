@@ -6,6 +6,7 @@ Partial Public Class frmMain
     Const DebugMode As Boolean = False
     Public AFilePatched As Boolean = False
     Public p_Message As String
+    Private HasActivated As Boolean
 
     Public Sub New()
         MyBase.New()
@@ -35,6 +36,10 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub frmMain_Activated(ByVal sender As Object, ByVal e As System.EventArgs) Handles MyBase.Activated
+        ' Only the first activation works: a later one, as when a dialog over this form closes, repeats nothing
+        If HasActivated Then Exit Sub
+        HasActivated = True
+
         ' Prepatch self and launch obsidianpatch.exe
         If p_Message = "" Then
             Dim f_DownloadFile As ObsiPatch.DownloadFile
@@ -64,7 +69,7 @@ Partial Public Class frmMain
                         End Try
 
 
-                        proc = Diagnostics.Process.Start("obsidianpatch.exe", AppWinStyle.NormalNoFocus.ToString())
+                        proc = Diagnostics.Process.Start("obsidianpatch.exe")
 
                         ' End application
                         End

@@ -71,7 +71,7 @@ Public Module modMain
                         modMain.MainForm.ShowDialog()
                         Exit Sub
                     End Try
-                    proc = Diagnostics.Process.Start("obsidianpatch.exe", AppWinStyle.NormalNoFocus.ToString())
+                    proc = Diagnostics.Process.Start("obsidianpatch.exe")
 
                     ' End application
                     End

@@ -14,6 +14,8 @@ Public Class HelperClassTests
         Assert.IsNull(Registry.CreateKey(Key))
         Assert.IsNull(Registry.SetStringValue(Key, "Name", "Britain"))
         Assert.AreEqual("Britain", Registry.GetStringValue(Key, "Name"))
+        ' Windows keeps what the size given covers, which must hold the terminating null
+        Assert.AreEqual("1" & vbLf & "Britain" & vbNullChar, IO.File.ReadAllText(IO.Path.Combine(World.Root, "registry/HKEY_CURRENT_USER/Software/Obsidian/Test/Name")))
         Assert.IsNull(Registry.SetBinaryValue(Key, "Bytes", "AB"))
         Assert.AreEqual("AB", Registry.GetBinaryValue(Key, "Bytes"))
         Assert.IsNull(Registry.SetDWORDValue(Key, "Count", -1))
@@ -27,6 +29,8 @@ Public Class HelperClassTests
         Dim Registry As New cytedorWindowsRegistry
         Assert.AreEqual("Error: Bad Key Name", Registry.GetStringValue("HKEY_LOCAL_MACHINE\SOFTWARE\Missing", "UODir"))
         Assert.AreEqual("Error: Bad Key Name", Registry.DeleteKey("HKEY_LOCAL_MACHINE\SOFTWARE\Missing"))
+        Registry.CreateKey("HKEY_CURRENT_USER\Software\Obsidian\Sub")
+        Assert.AreEqual("Error: Access to this key is denied", Registry.DeleteKey("HKEY_CURRENT_USER\Software\Obsidian"))
         Assert.AreEqual("Incorrect Format:" & vbLf & vbLf & "SOFTWARE\Obsidian", Registry.GetStringValue("SOFTWARE\Obsidian", "UODir"))
         Assert.AreEqual("Incorrect Format:" & vbLf & vbLf & "HKEY_LOCAL_MACHINE\", Registry.CreateKey("HKEY_LOCAL_MACHINE\"))
     End Sub

@@ -6,12 +6,22 @@
 Public Class JobTests
     Inherits WorldFixture
 
-    ' Runs Main and answers the error its window shows, closing the window
-    Private Shared Function MainMessage() As String
+    ' Runs Main and answers the error its window shows, closing the window. Again, when given, runs
+    ' at the error, and the window is then minimized and activated again before it is read
+    Private Shared Function MainMessage(Optional ByVal Again As Action = Nothing) As String
         Dim Message As String = Nothing
         Dim Watch As New Timer With {.Interval = 100, .Enabled = True}
         AddHandler Watch.Tick, Sub()
                                    If modMain.MainForm IsNot Nothing AndAlso modMain.MainForm.lblPatchMessage.Text Like "Error*" Then
+                                       Watch.Enabled = False
+                                       If Again IsNot Nothing Then
+                                           Again()
+                                           modMain.MainForm.WindowState = FormWindowState.Minimized
+                                           Pause()
+                                           modMain.MainForm.WindowState = FormWindowState.Normal
+                                           modMain.MainForm.Activate()
+                                           Pause()
+                                       End If
                                        Message = modMain.MainForm.lblPatchMessage.Text
                                        modMain.MainForm.Close()
                                    End If
@@ -21,6 +31,13 @@ Public Class JobTests
         Watch.Dispose()
         Return Message
     End Function
+
+    Private Shared Sub Pause()
+        Dim Deadline As Date = Now.AddSeconds(2)
+        Do While Now < Deadline
+            Application.DoEvents()
+        Loop
+    End Sub
 
     <Test>
     Public Sub StartUpChecksShowTheirMessage()
@@ -45,7 +62,7 @@ Public Class JobTests
         World.SeedObsidian()
         World.StartServer()
         World.Serve("versionpatcher.txt", "1.0.0.0")
-        Assert.AreEqual("Error patching the Obsidian patcher, please try again", MainMessage())
+        Assert.AreEqual("Error patching the Obsidian patcher, please try again", MainMessage(Sub() IO.File.Delete(World.WebRoot & "/versionpatcher.txt")))
     End Sub
 
     ' obsidian.exe has written hasprepatched.tmp, started obsidianpatch.exe and ended
