@@ -24,7 +24,7 @@ Partial Public Class frmMain
     Private Const DebugMode = False
     Public PatchCount As Byte
 
-    Public Const strCheckForPaches As String = "Check for New Patches and &Launch Obsidian"
+    Public Const strCheckForPatches As String = "Check for New Patches and &Launch Obsidian"
     Public Const strUserIsOfflineMessage As String = "You do not appear to be online, please &try again"
 
     Public Const strOutOfDate As String = "Your client is outdated, please visit the website to get the latest patch!"
@@ -45,8 +45,6 @@ Partial Public Class frmMain
 #Region "Main" 'main sub calls, status and patch checking
     'Sub to actually start updating!
     Private Sub LoadTheShiot()
-        Const BooleanTrue As Boolean = True
-
         'Set lblServerStatus and btnLauch
         lblServerStatus.Text = ""
         lblServerStatus.Visible = True
@@ -64,7 +62,7 @@ Partial Public Class frmMain
 
         Do
             Try
-                If FileToDel.Exists = BooleanTrue Then System.IO.File.Delete(strLoginFileName)
+                If FileToDel.Exists = True Then System.IO.File.Delete(strLoginFileName)
                 Exit Do
             Catch
                 strErrorMessage = "Error deleting old login information, please try again"
@@ -130,7 +128,7 @@ Partial Public Class frmMain
             Application.DoEvents()
         Loop While NewsDownloaded <> True
 
-        btnLaunch.Text = strCheckForPaches
+        btnLaunch.Text = strCheckForPatches
         btnLaunch.Enabled = True
 
     End Sub
@@ -251,55 +249,53 @@ Partial Public Class frmMain
         Dim patchcollection As New Collection
 
         'Get a collection of all the files we want to patch
-        Dim version As String
-        Dim seq As New Integer
-        Dim bus As New Integer
-        Dim stream As New Integer
-        Dim strVer As String
-        Dim strBuis As String
-        Dim strStream As String
-        Dim strEndline As String
+        Dim strVerdataSize As String
+        Dim FirstSpace As Integer
+        Dim SecondSpace As Integer
+        Dim ThirdSpace As Integer
+        Dim strFile As String
+        Dim strDirectory As String
+        Dim strSize As String
+        Dim strURL As String
         Dim strFileName As String
         Dim ofUO As ObsiFile
 
         For Each Line As String In versionscollection
             If Not (Line = "" Or Line = " ") Then
                 If Not Mid(Line, 1, 2) = "//" Then
-                    If version = "" Then
-                        version = Line
+                    If strVerdataSize = "" Then
+                        strVerdataSize = Line
                     Else
-                        seq = InStr(Line, " ")
-                        bus = InStr(Mid(Line, seq + 1), " ") + seq
-                        stream = InStr(Mid(Line, bus + 1), " ") + bus
+                        FirstSpace = InStr(Line, " ")
+                        SecondSpace = InStr(Mid(Line, FirstSpace + 1), " ") + FirstSpace
+                        ThirdSpace = InStr(Mid(Line, SecondSpace + 1), " ") + SecondSpace
 
-                        strVer = Mid(Line, 1, seq - 1)
-                        strBuis = Mid(Line, seq + 1, bus - seq - 1)
-                        strStream = Mid(Line, bus + 1, stream - bus - 1)
-                        strEndline = Mid(Line, stream + 1)
+                        strFile = Mid(Line, 1, FirstSpace - 1)
+                        strDirectory = Mid(Line, FirstSpace + 1, SecondSpace - FirstSpace - 1)
+                        strSize = Mid(Line, SecondSpace + 1, ThirdSpace - SecondSpace - 1)
+                        strURL = Mid(Line, ThirdSpace + 1)
 
-                        Dim business As String = strBuis
-
-                        Select Case business
+                        Select Case strDirectory
                             Case "UO"
-                                ofUO = New ObsiFile(strVer, DirectoryType.UO, strStream, "", "")
+                                ofUO = New ObsiFile(strFile, DirectoryType.UO, strSize, "", "")
                             Case "UOMusic"
-                                ofUO = New ObsiFile(strVer, DirectoryType.UOMusic, strStream, "", "")
+                                ofUO = New ObsiFile(strFile, DirectoryType.UOMusic, strSize, "", "")
                             Case "Win"
-                                ofUO = New ObsiFile(strVer, DirectoryType.Windows, strStream, "", "")
+                                ofUO = New ObsiFile(strFile, DirectoryType.Windows, strSize, "", "")
                         End Select
                         filecollection.Add(ofUO)
 
-                        'Get strURL
-                        Dim LineCount As Integer = 0
+                        'Get the patch's file name, after the last slash of strURL
+                        Dim LastSlash As Integer = 0
                         Dim Slash As Integer = 0
                         Do
-                            Slash = InStr(Mid(strEndline, LineCount + 1), "/")
+                            Slash = InStr(Mid(strURL, LastSlash + 1), "/")
                             If Slash = 0 Then Exit Do
-                            LineCount += Slash
+                            LastSlash += Slash
                         Loop
-                        strFileName = Mid(strEndline, LineCount + 1)
+                        strFileName = Mid(strURL, LastSlash + 1)
 
-                        Dim dfUO As New DownloadFile(strEndline, DirectoryType.Temp, strFileName, strFileName)
+                        Dim dfUO As New DownloadFile(strURL, DirectoryType.Temp, strFileName, strFileName)
 
                         'Add to patchcollection
                         patchcollection.Add(dfUO)
@@ -310,10 +306,10 @@ Partial Public Class frmMain
         Next
 
         'Now that we have allllllllll thats worth patching, let's go!
-        'General override has no sample length
-        Dim ofTemp = New ObsiFile("verdata.mul", DirectoryType.UO, version, "", "")
-        If VerifyFileSizeVerbose(ofTemp) = False Then
-            btnLaunch.Text = "Your client is outdated, please visit the website to get the latest patch!"
+        'A verdata.mul of another size is an outdated client
+        Dim ofVerdata = New ObsiFile("verdata.mul", DirectoryType.UO, strVerdataSize, "", "")
+        If VerifyFileSizeVerbose(ofVerdata) = False Then
+            btnLaunch.Text = strOutOfDate
             Exit Function
         End If
 
@@ -349,10 +345,8 @@ Partial Public Class frmMain
 
     'Delete temp dir
     Private Sub frmMain_Closing(ByVal sender As Object, ByVal e As System.ComponentModel.CancelEventArgs) Handles MyBase.Closing
-        Const BooleanTrue As Boolean = True
-
         Dim FileToDel As New System.IO.FileInfo(GetDirectory(DirectoryType.Temp) & "hasprepatched.tmp")
-        If FileToDel.Exists = BooleanTrue Then System.IO.File.Delete(GetDirectory(DirectoryType.Temp) & "hasprepatched.tmp")
+        If FileToDel.Exists = True Then System.IO.File.Delete(GetDirectory(DirectoryType.Temp) & "hasprepatched.tmp")
     End Sub
 
     'Close form
@@ -365,8 +359,6 @@ Partial Public Class frmMain
 
     'Handle button click functions
     Private Sub btnLaunch_Click(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles btnLaunch.Click
-        Const bBoolean As Boolean = True
-
         'Check for button type/function
         If btnLaunch.Text = strOutOfDate Then End
 
@@ -378,7 +370,7 @@ Partial Public Class frmMain
         End If
 #End Region
 
-        If btnLaunch.Text <> strCheckForPaches And btnLaunch.Text <> strErrorMessage Then Exit Sub
+        If btnLaunch.Text <> strCheckForPatches And btnLaunch.Text <> strErrorMessage Then Exit Sub
 
         strMessageBase = "Now verifying Obsidian files, please wait"
         btnLaunch.Text = strMessageBase
@@ -388,23 +380,23 @@ Partial Public Class frmMain
         PatchCount = 0
         Do
             HasPatched = False
-            If VerifyFiles() = bBoolean Then
+            If VerifyFiles() = True Then
                 'Let the patching roll!
                 PatchCount += 1
             Else
                 Exit Sub
             End If
-            If PatchCount = 3 And HasPatched = bBoolean Then
+            If PatchCount = 3 And HasPatched = True Then
                 btnLaunch.Text = "Attempted to patch 3 times and failed, please close and restart patching"
                 Exit Sub
             End If
-        Loop While HasPatched = bBoolean
+        Loop While HasPatched = True
 
         'Get strUnapproved
-        Dim dfUnapproived As New DownloadFile(URLBase + "unapproved.txt", DirectoryType.Temp, "obsua.tmp", "")
+        Dim dfUnapproved As New DownloadFile(URLBase + "unapproved.txt", DirectoryType.Temp, "obsua.tmp", "")
         UnapprovedCollection = New Collection
 
-        If Read(dfUnapproived, UnapprovedCollection, True) = False Then
+        If Read(dfUnapproved, UnapprovedCollection, True) = False Then
             strErrorMessage = "Error recieving the list of unapproved processes, please try again"
             btnLaunch.Text = strErrorMessage
             Exit Sub
@@ -460,9 +452,7 @@ Partial Public Class frmMain
     End Sub
 
     Private Sub tmrLoading_Tick(ByVal sender As System.Object, ByVal e As System.EventArgs) Handles tmrLoading.Tick
-        Const BooleanTrue As Boolean = True
-
-        If InitError = BooleanTrue Or ConnError = BooleanTrue Or WinDirError = BooleanTrue Or TempDirError = BooleanTrue Then
+        If InitError = True Or ConnError = True Or WinDirError = True Or TempDirError = True Then
 
             Me.Opacity = 1
 
@@ -470,23 +460,23 @@ Partial Public Class frmMain
 
             tmrLoading.Enabled = False
 
-            If InitError = BooleanTrue Then
+            If InitError = True Then
                 btnLaunch.Text = "Error locating Obsidian Registry entries. Please reinstall Obsidian."
             End If
 
-            If ConnError = BooleanTrue Then
+            If ConnError = True Then
                 btnLaunch.Text = "Error connecting to patch server, please close and try again."
             End If
 
-            If WinDirError = BooleanTrue Then
+            If WinDirError = True Then
                 btnLaunch.Text = "Error determining the location of the windows directory."
             End If
 
-            If TempDirError = BooleanTrue Then
+            If TempDirError = True Then
                 btnLaunch.Text = "Error determining the location of the temp directory."
             End If
 
-            btnLaunch.Visible = BooleanTrue
+            btnLaunch.Visible = True
 
             Exit Sub
         End If

@@ -8,7 +8,7 @@ Public Class JobTests
     Inherits WorldFixture
 
     Private Login As Net.Sockets.TcpListener
-    Private Const Ready As String = frmMain.strCheckForPaches
+    Private Const Ready As String = frmMain.strCheckForPatches
 
     <SetUp>
     Public Sub SetUp()
