@@ -16,8 +16,8 @@ Public Class cytedorWindows
     Private Declare Function GetTempPath Lib "kernel32" Alias "GetTempPathA" (ByVal nBufferLength As Integer, ByVal lpBuffer As String) As Integer
     Private Declare Function GetWindowsDirectory Lib "kernel32" Alias "GetWindowsDirectoryA" (ByVal lpBuffer As String, ByVal nSize As Integer) As Integer
     Private Declare Function GetSystemDirectory Lib "kernel32" Alias "GetSystemDirectoryA" (ByVal lpBuffer As String, ByVal nSize As Integer) As Integer
-    Private Declare Function GetVersion Lib "kernel32" Alias "GetVersionExA" (ByRef m_VersionInfo As OSVersionInfo) As Integer
-    Private Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef OSEX_ As OSVersionInfoEX) As Integer
+    Private Declare Function GetVersion Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVersionInfo) As Integer
+    Private Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVersionInfoEX) As Integer
 #End Region
 #Region "Properties"
     Private m_VersionInfo As OSVersionInfo
@@ -85,8 +85,8 @@ Public Class cytedorWindows
                     Select Case Me.m_VersionInfo.Minor
                         Case 0
                             Select Case Me.m_VersionInfoEX.ProductType
-                                Case 1 : Return "Workstation"
-                                Case 3 : Return "Server"
+                                Case ProductTypes.NT_WORKSTATION : Return "Workstation"
+                                Case ProductTypes.NT_SERVER : Return "Server"
                                 Case Else : Return ""
                             End Select
                         Case 10
@@ -96,11 +96,11 @@ Public Class cytedorWindows
                     End Select
                 Case 5
                     Select Case Me.m_VersionInfoEX.ProductType
-                        Case 1
+                        Case ProductTypes.NT_WORKSTATION
                             ' This is the suite bit test; a set SUITE_PERSONAL bit means Personal,
                             ' otherwise Professional.
                             If (Me.m_VersionInfoEX.SuiteMask And ProductTypes.SUITE_PERSONAL) = ProductTypes.SUITE_PERSONAL Then Return "Personal" Else Return "Professional"
-                        Case 2, 3
+                        Case ProductTypes.NT_DOMAIN_CONTROLLER, ProductTypes.NT_SERVER
                             If Me.m_VersionInfo.Minor = 0 Then
                                 ' Datacenter is tested before Enterprise, so it wins when both
                                 ' bits are set.
@@ -140,14 +140,14 @@ Public Class cytedorWindows
         Get
             ' When m_ID is still 0, no case matches and the result is Nothing.
             Select Case Me.m_ID
-                Case 1 : Return "Windows 98"
-                Case 2 : Return "Windows ME"
-                Case 3 : Return "Windows NT4"
-                Case 4 : Return "Windows 2000"
-                Case 5 : Return "Windows XP 32-bit"
-                Case 7 : Return "Windows Sever 2003 32-bit"
-                Case 6 : Return "Windows XP 64-bit"
-                Case 8 : Return "Windows Sever 2003 64-bit"
+                Case Versions.W98 : Return "Windows 98"
+                Case Versions.WME : Return "Windows ME"
+                Case Versions.WNT : Return "Windows NT4"
+                Case Versions.W2k : Return "Windows 2000"
+                Case Versions.WXP32 : Return "Windows XP 32-bit"
+                Case Versions.WS0332 : Return "Windows Sever 2003 32-bit"
+                Case Versions.WXP64 : Return "Windows XP 64-bit"
+                Case Versions.WS0364 : Return "Windows Sever 2003 64-bit"
             End Select
         End Get
     End Property
@@ -204,7 +204,7 @@ Public Class cytedorWindows
                         Dim Is64Bit As Boolean
                         ' Dir returns "" when the file is absent; the copy of explorer.exe under
                         ' SysWoW64 is taken as the mark of a 64-bit system.
-                        Is64Bit = If(Dir(Me.Directories.WindowsDir & "\SysWoW64\explorer.exe") = "", False, True)
+                        Is64Bit = Dir(Me.Directories.WindowsDir & "\SysWoW64\explorer.exe") <> ""
 
                         Select Case Me.m_VersionInfoEX.Minor
                             Case 0
@@ -221,9 +221,9 @@ Public Class cytedorWindows
                                 If Is64Bit = False Then
                                     Me.m_ID = Versions.WS0332
                                 Else
-                                    ' On 64-bit Windows, 5.2 also covers XP; product type 1
-                                    ' (workstation) separates it from Server 2003.
-                                    If Me.m_VersionInfoEX.ProductType = 1 Then
+                                    ' On 64-bit Windows, 5.2 also covers XP; a workstation
+                                    ' product type separates it from Server 2003.
+                                    If Me.m_VersionInfoEX.ProductType = ProductTypes.NT_WORKSTATION Then
                                         Me.m_ID = Versions.WXP64
                                     Else
                                         Me.m_ID = Versions.WS0364

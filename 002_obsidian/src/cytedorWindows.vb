@@ -11,8 +11,8 @@ Public Class cytedorWindows
     ''' Both declarations go to GetVersionExA. The structure passed, and the Size set in it,
     ''' decide whether the extended fields are filled.
     ''' </summary>
-    Private Declare Function GetVersion Lib "kernel32" Alias "GetVersionExA" (ByRef m_VersionInfo As OSVersionInfo) As Integer
-    Private Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef OSEX_ As OSVersionInfoEX) As Integer
+    Private Declare Function GetVersion Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVersionInfo) As Integer
+    Private Declare Function GetVersionEx Lib "kernel32" Alias "GetVersionExA" (ByRef lpVersionInformation As OSVersionInfoEX) As Integer
 
 #End Region
 
@@ -58,10 +58,6 @@ Public Class cytedorWindows
         [SUITE_PERSONAL] = &H200
         [SUITE_BLADE] = &H400
     End Enum
-    ''' <summary>
-    ''' ShortName matches these numbers directly, so renumbering a member means changing
-    ''' ShortName too.
-    ''' </summary>
     Public Enum Versions As Byte
         W98 = 1
         WME = 2
@@ -138,7 +134,7 @@ Public Class cytedorWindows
                                     ' On 5.2, a 64-bit workstation is reported as XP 64-bit
                                     ' and anything else as Server 2003 64-bit. 32-bit 5.2 is
                                     ' always the server.
-                                    If m_VersionInfoEX.ProductType = 1 Then
+                                    If m_VersionInfoEX.ProductType = ProductTypes.NT_WORKSTATION Then
                                         m_ID = Versions.WXP64
                                     Else
                                         m_ID = Versions.WS0364
@@ -214,8 +210,7 @@ Public Class cytedorWindows
     End Property
     Public ReadOnly Property ServicePack() As String
         Get
-            Dim HasSP As Boolean = True
-            If HasServicePack = HasSP Then
+            If HasServicePack Then
                 ' The minor part is added only when above zero. 2/0 gives "2" and 1/1 gives
                 ' "1.1".
                 ServicePack = Str(m_VersionInfoEX.ServicePackMajor).Trim & IIf(m_VersionInfoEX.ServicePackMinor > 0, "." & Str(m_VersionInfoEX.ServicePackMinor).Trim, "")
@@ -227,21 +222,21 @@ Public Class cytedorWindows
     Public ReadOnly Property ShortName() As String
         Get
             Select Case m_ID
-                Case 1
+                Case Versions.W98
                     Return "Windows 98"
-                Case 2
+                Case Versions.WME
                     Return "Windows ME"
-                Case 3
+                Case Versions.WNT
                     Return "Windows NT4"
-                Case 4
+                Case Versions.W2k
                     Return "Windows 2000"
-                Case 5
+                Case Versions.WXP32
                     Return "Windows XP 32-bit"
-                Case 7
+                Case Versions.WS0332
                     Return "Windows Sever 2003 32-bit"
-                Case 6
+                Case Versions.WXP64
                     Return "Windows XP 64-bit"
-                Case 8
+                Case Versions.WS0364
                     Return "Windows Sever 2003 64-bit"
             End Select
         End Get
