@@ -69,11 +69,11 @@ Partial Public Class cytedorFileSystem
                 Dim FN As String, FE As String
                 ' Only the first dot splits the name. For example, "a.b.c" gives a base "a" and an
                 ' extension "b.c".
-                Dim Int As Byte = InStr(1, Me.m_Name, ".")
+                Dim Dot As Byte = InStr(1, Me.m_Name, ".")
 
-                If Int > 0 Then
-                    FN = Mid$(Me.m_Name, 1, Int - 1)
-                    FE = Mid$(Me.m_Name, Int + 1)
+                If Dot > 0 Then
+                    FN = Mid$(Me.m_Name, 1, Dot - 1)
+                    FE = Mid$(Me.m_Name, Dot + 1)
                 Else
                     FN = Me.m_Name
                 End If
@@ -145,14 +145,14 @@ Public Class cytedorFileSystemDrives
 #End Region
 #Region "Subs"
     Sub New()
-        Dim F As Int16
+        Dim Kind As Int16
         Dim Path As String
         ' Each letter becomes a root such as "C:\". Letters whose type matches no listed case are
         ' left out of every list.
         For Letter As Int16 = 65 To 91
             Path = Chr(Letter) & ":\"
-            F = GetDriveType(Path)
-            Select Case F
+            Kind = GetDriveType(Path)
+            Select Case Kind
                 ' GoTo Finish goes straight on to the next letter without adding the root
                 ' anywhere.
                 Case DriveType.Unknown : GoTo Finish

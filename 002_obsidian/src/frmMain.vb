@@ -44,7 +44,6 @@ Partial Public Class frmMain
         If p_Message = "" Then
             Dim f_DownloadFile As ObsiPatch.DownloadFile
             Dim f_ObsiFile As ObsiPatch.ObsiFile
-            Dim proc As Diagnostics.Process
 
             ' Download versionpatcher.txt from server
             Dim strNewVersion As String
@@ -54,8 +53,6 @@ Partial Public Class frmMain
                 f_ObsiFile = New ObsiPatch.ObsiFile("obsidianpatch.exe", ObsiPatch.DirectoryType.UO, "", strNewVersion, "")
                 f_DownloadFile = New ObsiPatch.DownloadFile(ObsiPatch.URLBase & "obsidianpatch.exe", ObsiPatch.DirectoryType.UO, "obsidianpatch.exe", "Obsidian patcher")
                 If ObsiPatch.VerifyFileVersionVerbose(f_ObsiFile) = True OrElse ObsiPatch.PatchFileVerbose(f_DownloadFile) = True Then
-                    proc = New Diagnostics.Process
-
                     Try
                         ' Write temporary file so patchlauncher knows preprocessing has been done
                         Try
@@ -69,7 +66,7 @@ Partial Public Class frmMain
                         End Try
 
 
-                        proc = Diagnostics.Process.Start("obsidianpatch.exe")
+                        Diagnostics.Process.Start("obsidianpatch.exe")
 
                         ' End application
                         End

@@ -9,7 +9,6 @@ Public Module modMain
     Sub Main()
         Dim f_DownloadFile As ObsiPatch.DownloadFile
         Dim f_ObsiFile As ObsiPatch.ObsiFile
-        Dim proc As Diagnostics.Process
 
         ObsiPatch.InitError = False
         ObsiPatch.ConnError = False
@@ -58,8 +57,6 @@ Public Module modMain
             Else
                 ' Already current, launch instantly
 
-                proc = New Diagnostics.Process
-
                 Try
                     ' Write temporary file so patchlauncher knows preprocessing has been done
                     Try
@@ -71,7 +68,7 @@ Public Module modMain
                         modMain.MainForm.ShowDialog()
                         Exit Sub
                     End Try
-                    proc = Diagnostics.Process.Start("obsidianpatch.exe")
+                    Diagnostics.Process.Start("obsidianpatch.exe")
 
                     ' End application
                     End
